@@ -83,11 +83,11 @@ Public Module Host
                 Console.WriteLine(String.Format(CultureInfo.InvariantCulture, "structure {0}: sump depth {1:0.####} sump elevation {2:0.####}", part.Key, s.SumpDepth, s.SumpElevation))
             End If
         Next
-        For Each item As KeyValuePair(Of String, Double) In state.ParamsDouble.Items
-            Console.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0} = {1:0.####}", item.Key, item.Value))
+        For Each item As ParamDouble In state.ParamsDouble.Items
+            Console.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0} = {1:0.####}", item.Name, item.Value))
         Next
-        For Each item As KeyValuePair(Of String, Long) In state.ParamsLong.Items
-            Console.WriteLine("{0} = {1}", item.Key, item.Value)
+        For Each item As ParamLong In state.ParamsLong.Items
+            Console.WriteLine("{0} = {1}", item.Name, item.Value)
         Next
         For Each item As KeyValuePair(Of String, String) In state.ErrorMessages
             Console.WriteLine("message on {0}: {1}", item.Key, item.Value)

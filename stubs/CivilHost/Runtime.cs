@@ -7,22 +7,45 @@ using Autodesk.AutoCAD.DatabaseServices;
 
 namespace Autodesk.Civil.Runtime
 {
-    public class ParamCollection<T>
+    public enum ParamAccessType { Input, Output }
+
+    public interface IParam
     {
-        private readonly Dictionary<string, T> values = new Dictionary<string, T>();
-
-        public T Value(string name) => values.TryGetValue(name, out var value)
-            ? value : throw new KeyNotFoundException("No parameter named " + name);
-
-        public void Add(string name, T value) => values[name] = value;
-
-        public bool Contains(string name) => values.ContainsKey(name);
-
-        public IEnumerable<KeyValuePair<string, T>> Items => values;
+        string DisplayName { get; set; }
+        ParamAccessType Access { get; set; }
     }
 
-    public class ParamDoubleCollection : ParamCollection<double> { }
-    public class ParamLongCollection : ParamCollection<long> { }
+    public class Param<T> : IParam
+    {
+        public string Name { get; internal set; }
+        public T Value { get; set; }
+        public string DisplayName { get; set; }
+        public ParamAccessType Access { get; set; }
+    }
+
+    /// <summary>Named parameters; Add on an existing name updates it, Value on a missing one throws.</summary>
+    public class ParamCollection<TParam, T> where TParam : Param<T>, new()
+    {
+        private readonly Dictionary<string, TParam> items = new Dictionary<string, TParam>();
+
+        public T Value(string name) => items.TryGetValue(name, out var param)
+            ? param.Value : throw new KeyNotFoundException("No parameter named " + name);
+
+        public TParam Add(string name, T value)
+        {
+            if (!items.TryGetValue(name, out var param)) items.Add(name, param = new TParam { Name = name });
+            param.Value = value;
+            return param;
+        }
+
+        public bool Contains(string name) => items.ContainsKey(name);
+
+        public IEnumerable<TParam> Items => items.Values;
+    }
+
+    public class ParamLong : Param<long> { }
+    public class ParamDoubleCollection : ParamCollection<ParamDouble, double> { }
+    public class ParamLongCollection : ParamCollection<ParamLong, long> { }
 
     public class PipeNetworkState
     {
