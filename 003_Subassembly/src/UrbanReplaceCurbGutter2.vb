@@ -56,7 +56,7 @@ Public Class UrbanReplaceCurbGutter2
                 .DisplayName = "6991"
             End With
 
-            With .Add("Inside Edge of Sidewalk Profile", 5)
+            With .Add("Outside Edge of Sidewalk Profile", 5)
                 .DisplayName = "6992"
             End With
 

@@ -53,7 +53,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             return transaction;
         }
 
-        public DBObject GetObject(ObjectId id, OpenMode mode)
+        public DBObject GetObject(ObjectId id, OpenMode mode, bool openErased = false)
         {
             if (Open.Count == 0) throw new InvalidOperationException("No transaction is open.");
             if (id.Database != database) throw new ArgumentException("The id is not of this database.");
