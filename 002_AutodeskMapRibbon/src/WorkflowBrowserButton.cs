@@ -2,6 +2,7 @@ using System.Windows.Controls;
 using System.Windows;
 using Autodesk.AutoCAD.ApplicationServices.Core;
 using System.Windows.Input;
+using Application = Autodesk.AutoCAD.ApplicationServices.Core.Application;
 
 namespace Autodesk.Map.Ribbon
 {

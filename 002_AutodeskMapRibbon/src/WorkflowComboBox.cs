@@ -26,7 +26,7 @@ namespace Autodesk.Map.Ribbon
             new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.AffectsArrange | FrameworkPropertyMetadataOptions.AffectsParentArrange));
 
         public static readonly DependencyProperty SelectedItemWidthProperty = DependencyProperty.Register("SelectedItemWidth", typeof(double), typeof(WorkflowComboBox),
-            new FrameworkPropertyMetadata(DefaultDropDownHeight, FrameworkPropertyMetadataOptions.AffectsArrange | FrameworkPropertyMetadataOptions.AffectsParentArrange));
+            new FrameworkPropertyMetadata(DefaultSelectedItemWidth, FrameworkPropertyMetadataOptions.AffectsArrange | FrameworkPropertyMetadataOptions.AffectsParentArrange));
 
         public static readonly DependencyProperty DropDownHeightProperty = DependencyProperty.Register("DropDownHeight", typeof(double), typeof(WorkflowComboBox),
             new FrameworkPropertyMetadata(DefaultDropDownHeight, FrameworkPropertyMetadataOptions.AffectsArrange | FrameworkPropertyMetadataOptions.AffectsParentArrange));
