@@ -18,6 +18,8 @@ namespace Autodesk.Windows
         public string Text { get; set; }
         public string Description { get; set; }
         public RibbonItemResizeStyles ResizeStyle { get; set; }
+        /// <summary>The binding that the host's control applies to its enabled state.</summary>
+        public BindingBase IsEnabledBinding { get; set; }
 
         public virtual void CopyFrom(RibbonItem source)
         {

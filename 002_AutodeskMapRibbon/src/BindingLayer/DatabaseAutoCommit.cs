@@ -29,6 +29,7 @@ namespace Autodesk.Map.Ribbon.BindingLayer
             set 
             { 
                 TaskPaneManager.Instance().MapExplorerSelectionDatabaseInstanceIsAutoCommit = value; 
+                OnAutoCommitChanged();
             }
         }
 

@@ -97,6 +97,7 @@ namespace Autodesk.Map.Ribbon.BindingLayer
       Instance.m_Option.SetArcTessellationEnabled((bool)(e.NewValue));
       // The ribbon accessor is told after the host value is stored.
       Autodesk.Spatial.Studio.UI.RibbonAccessor.NotifyTessellateOptionChanged(); 
+      new AcMapRibbonWP().SetArcSegmentationState();
     }
     #endregion
 

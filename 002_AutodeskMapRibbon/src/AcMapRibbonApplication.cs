@@ -1,0 +1,64 @@
+using System;
+using System.Windows;
+using System.Windows.Data;
+using Autodesk.AutoCAD.Runtime;
+using Autodesk.Windows;
+using Autodesk.Map.Ribbon.BindingLayer;
+
+[assembly: ThemeInfo(ResourceDictionaryLocation.None, ResourceDictionaryLocation.SourceAssembly)]
+[assembly: ExtensionApplication(typeof(Autodesk.Map.Ribbon.AcMapRibbonApplication))]
+
+namespace Autodesk.Map.Ribbon
+{
+    /// <summary>
+    /// The start the host calls when it loads the assembly. It puts the map's ribbon items on a
+    /// tab of the host's ribbon, with the views that show the project's own items.
+    /// </summary>
+    public class AcMapRibbonApplication : IExtensionApplication
+    {
+        public void Initialize()
+        {
+            RibbonControl ribbon = ComponentManager.Ribbon;
+            ribbon.Resources.MergedDictionaries.Add(new ResourceDictionary { Source = new Uri("/AcMapRibbon;component/Themes/Generic.xaml", UriKind.Relative) });
+
+            RibbonToggleButton autoUpdateEdits = Toggle("Auto Update Edit Set", EditSetOptions.Instance, EditSetOptions.AutoUpdateEditsProperty);
+            autoUpdateEdits.IsEnabledBinding = new Binding { Source = EditSetOptions.Instance, Path = new PropertyPath(EditSetOptions.AutoUpdateEditsEnableProperty) };
+            RibbonItem viewportLayers = new RibbonItem { Text = "Viewport Layers" };
+            viewportLayers.IsEnabledBinding = new Binding { Source = SelectViewportViewModel.Instance, Path = new PropertyPath("IsLayerAvailable") };
+
+            RibbonTab tab = new RibbonTab { Id = "ACMAP_RIBBON", Title = "Map" };
+            tab.Panels.Add(Panel("Map", new AcMapTaskPaneToggleButton { Text = "Task Pane" }, new WorkflowCombo(), new AcMapAssociationButton { Text = "Associate" },
+                Toggle("Auto Commit", DatabaseAutoCommit.Instance, "IsAutoCommit"), Toggle("Layer Selectable", LayerSelectable.Instance, "IsLayerSelectable"), viewportLayers));
+            tab.Panels.Add(Panel("Edit Set", new AcMapIgnoreRulesToggleButton { Text = "Ignore Rules" }, Toggle("Auto Check Out", EditSetOptions.Instance, EditSetOptions.AutoCheckOutProperty),
+                autoUpdateEdits, Toggle("Arc Tessellation", EditSetOptions.Instance, EditSetOptions.ArcTessellationProperty)));
+            // The geometry panel comes first: the style and label panels follow its selection.
+            tab.Panels.Add(Panel("Style", new StyleTabGeometryPanelContext(), new StyleTabStylePanelContext(),
+                new StyleTabLabelPanelContext { Name = "LabelForVector" }, new StyleTabLabelPanelContext { Name = "LabelForText" }));
+            ribbon.Tabs.Add(tab);
+        }
+
+        public void Terminate()
+        {
+        }
+
+        private static RibbonPanel Panel(string title, params RibbonItem[] items)
+        {
+            RibbonPanelSource source = new RibbonPanelSource { Title = title };
+            foreach (RibbonItem item in items)
+            {
+                source.Items.Add(item);
+            }
+            return new RibbonPanel { Source = source };
+        }
+
+        /// <summary>
+        /// A toggle checked by a property of one of the binding layer's objects, both ways.
+        /// </summary>
+        private static RibbonToggleButton Toggle(string text, object source, object property)
+        {
+            RibbonToggleButton button = new RibbonToggleButton { Text = text };
+            button.IsCheckedBinding = new Binding { Source = source, Path = new PropertyPath(property), Mode = BindingMode.TwoWay };
+            return button;
+        }
+    }
+}
