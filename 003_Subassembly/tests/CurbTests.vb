@@ -9,10 +9,6 @@ Public Class CurbTests
         Return Host.Run(Corridor.Concat(lines).ToArray())
     End Function
 
-    Private Shared Function Output(ByVal state As CorridorState, ByVal name As String) As Double
-        Return state.ParamsDouble.Items.Single(Function(p) p.Name = name AndAlso p.Access = ParamAccessType.Output).Value
-    End Function
-
     <Fact>
     Public Sub DeclaresLogicalNamesInputsAndOutputs()
         Dim state As CorridorState = Run("mode Layout")
