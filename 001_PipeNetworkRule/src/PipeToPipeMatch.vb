@@ -105,10 +105,10 @@ Public Class PipeToPipeMatch
 
         'Update the cover to account for no cover option.
         If dbCurrentPipe.FlowDirection = FlowDirectionType.Forward Then
-            PipeElevationModifer.startElevation(dbCurrentPipe) = dbCurrentPipe.EndPoint.Z - (dSlope * dbCurrentPipe.Length2DCenterToCenter)
+            PipeElevationModifer.endElevation(dbCurrentPipe) = dbCurrentPipe.StartPoint.Z - (dSlope * dbCurrentPipe.Length2DCenterToCenter)
             ' The recorded elevation is what the next pipe's layout starts from. For a flow
             ' direction other than Forward or Reverse it is not updated.
-            networkState.LastPipeElevation = dbCurrentPipe.StartPoint.Z
+            networkState.LastPipeElevation = dbCurrentPipe.EndPoint.Z
         ElseIf dbCurrentPipe.FlowDirection = FlowDirectionType.Reverse Then
             ' Reverse: end = start - slope * 2D length.
             PipeElevationModifer.endElevation(dbCurrentPipe) = dbCurrentPipe.StartPoint.Z - (dSlope * dbCurrentPipe.Length2DCenterToCenter)

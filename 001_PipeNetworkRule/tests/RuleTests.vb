@@ -40,7 +40,7 @@ Public Class RuleTests
         Assert.Equal(96.95, state.LastPipeElevation, 6)
         Assert.Equal(1.5, state.ParamsDouble.Value("Minimum Cover"), 6)
         Assert.Equal(1.65, state.ParamsDouble.Value("Maximum Cover"), 6)
-        Assert.Equal(-0.79, state.ParamsDouble.Value("Minimum Slope"), 6)
+        Assert.Equal(0.79, state.ParamsDouble.Value("Minimum Slope"), 6)
         Assert.Empty(state.ErrorMessages)
     End Sub
 
@@ -68,7 +68,7 @@ Public Class RuleTests
         Assert.Equal("Maximum slope is exceeded", Message(state, "Maximum Slope"))
         Assert.Null(Message(state, "Minimum Cover"))
         Assert.Null(Message(state, "Minimum Slope"))
-        Assert.Equal(-10.0, state.ParamsDouble.Value("Maximum Slope"), 6)
+        Assert.Equal(10.0, state.ParamsDouble.Value("Maximum Slope"), 6)
     End Sub
 
     <Fact>
@@ -118,10 +118,10 @@ Public Class RuleTests
     <InlineData(1, 97.5, 1.2)>
     <InlineData(2, 97.6, 1.3)>
     Public Sub PipeToPipeMatchPlacesTheStartByTheLowestIncomingPipeAndResizesTheStructure(match As Integer, start As Double, sump As Double)
-        Dim state As PipeNetworkState = Apply(P1, "pipe P0 MH1 MH2 0 10 98 50 0 97.9 0.5 0.05 StartToEnd", "pipe P2 MH2 MH3 50 0 98 120 0 98.5 0.7 0.05 Reverse",
+        Dim state As PipeNetworkState = Apply(P1, "pipe P0 MH1 MH2 0 10 98 50 0 97.9 0.5 0.05 StartToEnd", "pipe P2 MH2 MH3 50 0 98 120 0 97.5 0.7 0.05 Forward",
             "current pipe P2", "rule PipeToPipeMatch", "long 124 " & match, "double 125 0.1")
         Assert.Equal(start, Pipe("P2").StartPoint.Z, 6)
-        ' Reverse flow: the end is set from the start by the pipe's slope before the match.
+        ' The end follows the matched start by the pipe's slope before the match.
         Assert.Equal(start - 0.5, Pipe("P2").EndPoint.Z, 6)
         Assert.Equal(start - 0.5, state.LastPipeElevation, 6)
         Assert.Equal(sump, Struct("MH2").SumpDepth, 6)

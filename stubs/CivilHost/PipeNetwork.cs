@@ -33,8 +33,8 @@ namespace Autodesk.Civil.PipeNetwork.DatabaseServices
         public double InnerDiameterOrWidth => OuterDiameterOrWidth - 2.0 * WallThickness;
         public double Length2DCenterToCenter => Math.Sqrt(Sq(EndPoint.X - StartPoint.X) + Sq(EndPoint.Y - StartPoint.Y));
         public double Length3DCenterToCenter => Math.Sqrt(Sq(Length2DCenterToCenter) + Sq(EndPoint.Z - StartPoint.Z));
-        /// <summary>Rise from start to end over the 2D length (negative when the pipe falls toward its end).</summary>
-        public double Slope => (EndPoint.Z - StartPoint.Z) / Length2DCenterToCenter;
+        /// <summary>Fall from start to end over the 2D length (positive when the pipe falls toward its end).</summary>
+        public double Slope => (StartPoint.Z - EndPoint.Z) / Length2DCenterToCenter;
         public double MinimumCover => Covers().Select(c => c.cover).DefaultIfEmpty(0.0).Min();
         public double MaximumCover => Covers().Select(c => c.cover).DefaultIfEmpty(0.0).Max();
 
