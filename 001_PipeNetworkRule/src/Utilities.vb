@@ -49,7 +49,7 @@ Public Class Utilities
     '------------------------------------------------------------------------------ 
     ' Half the inner diameter or width.
     Public Shared Function GetRadiusOfPipe(ByVal pipe As Pipe) As Double
-        Return (pipe.OuterDiameterOrWidth - (pipe.WallThickness * 2.0)) / 2.0
+        Return pipe.InnerDiameterOrWidth / 2.0
     End Function
     '------------------------------------------------------------------------------ 
     ' The start goes to the carried elevation. The end follows the minimum slope, or with

@@ -58,10 +58,10 @@ Public Class Utilities
             If Math.Abs(cross) < 0.000000001 Then Return False
             Dim t As Double = ((target.StartX - px) * dy - (target.StartY - py) * dx) / cross
             Dim targetStation, targetOffset As Double
-            target.StationOffset(px + t * nx, py + t * ny, targetStation, targetOffset)
-            offset = t
             x = px + t * nx
             y = py + t * ny
+            target.StationOffset(x, y, targetStation, targetOffset)
+            offset = t
             Return True
         Catch
             Return False

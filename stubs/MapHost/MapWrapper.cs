@@ -244,12 +244,12 @@ namespace Autodesk.Gis.Map.Platform.Internal
 {
     public class AcMapMapViewport
     {
-        private static readonly System.Collections.Generic.HashSet<object> associated = new System.Collections.Generic.HashSet<object>();
+        private static readonly System.Collections.Generic.HashSet<long> associated = new System.Collections.Generic.HashSet<long>();
         public bool IsAssociated { get; private set; }
 
         /// <summary>Associates a viewport with map layers.</summary>
-        public static void Associate(Autodesk.AutoCAD.DatabaseServices.ObjectId id) => associated.Add(id);
+        public static void Associate(Autodesk.AutoCAD.DatabaseServices.ObjectId id) => associated.Add(id.Handle);
 
-        public static AcMapMapViewport GetInstance(Autodesk.AutoCAD.DatabaseServices.ObjectId id) => new AcMapMapViewport { IsAssociated = associated.Contains(id) };
+        public static AcMapMapViewport GetInstance(Autodesk.AutoCAD.DatabaseServices.ObjectId id) => new AcMapMapViewport { IsAssociated = associated.Contains(id.Handle) };
     }
 }

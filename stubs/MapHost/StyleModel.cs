@@ -151,7 +151,7 @@ namespace Autodesk.Gis.UI.EnhancedStyleEditor.ViewModel
                 var styleVM = new CompositeStyleViewModel { CompositeTypeStyle = composite };
                 foreach (var rule in composite.CompositeRules)
                 {
-                    var ruleVM = new CompositeRuleViewModel { CompositeRule = rule, GeometryContextType = SymbolizationHelperGeometry(rule.CompositeSymbolization) };
+                    var ruleVM = new CompositeRuleViewModel { CompositeRule = rule, GeometryContextType = Autodesk.Gis.Utility.SymbolizationHelper.SymbolizationForSingleGeometry(rule.CompositeSymbolization) };
                     foreach (var instance in rule.CompositeSymbolization?.SymbolInstances ?? new List<SymbolInstance>())
                         ruleVM.SymbolInstances.Add(new SymbolInstanceViewModel
                         {
@@ -164,8 +164,6 @@ namespace Autodesk.Gis.UI.EnhancedStyleEditor.ViewModel
                 CompositeStyles.Add(styleVM);
             }
         }
-
-        private static GeometryContextType SymbolizationHelperGeometry(CompositeSymbolization s) => Autodesk.Gis.Utility.SymbolizationHelper.SymbolizationForSingleGeometry(s);
 
         public List<CompositeStyleViewModel> CompositeStyles { get; } = new List<CompositeStyleViewModel>();
     }
