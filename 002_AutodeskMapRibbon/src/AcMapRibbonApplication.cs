@@ -3,6 +3,7 @@ using System.Windows;
 using System.Windows.Data;
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.Windows;
+using Autodesk.Spatial.Studio.UI;
 using Autodesk.Map.Ribbon.BindingLayer;
 
 [assembly: ThemeInfo(ResourceDictionaryLocation.None, ResourceDictionaryLocation.SourceAssembly)]
@@ -27,14 +28,33 @@ namespace Autodesk.Map.Ribbon
             viewportLayers.IsEnabledBinding = new Binding { Source = SelectViewportViewModel.Instance, Path = new PropertyPath("IsLayerAvailable") };
 
             RibbonTab tab = new RibbonTab { Id = "ACMAP_RIBBON", Title = "Map" };
-            tab.Panels.Add(Panel("Map", new AcMapTaskPaneToggleButton { Text = "Task Pane" }, new WorkflowCombo(), new AcMapAssociationButton { Text = "Associate" },
+            RibbonItem associate = new AcMapAssociationButton { Text = "Associate" };
+            associate.IsEnabledBinding = new Binding { Source = SelectViewportViewModel.Instance, Path = new PropertyPath("IsEnabled") };
+            tab.Panels.Add(Panel("Map", new AcMapTaskPaneToggleButton { Text = "Task Pane" }, new WorkflowCombo(), associate,
                 Toggle("Auto Commit", DatabaseAutoCommit.Instance, "IsAutoCommit"), Toggle("Layer Selectable", LayerSelectable.Instance, "IsLayerSelectable"), viewportLayers));
             tab.Panels.Add(Panel("Edit Set", new AcMapIgnoreRulesToggleButton { Text = "Ignore Rules" }, Toggle("Auto Check Out", EditSetOptions.Instance, EditSetOptions.AutoCheckOutProperty),
                 autoUpdateEdits, Toggle("Arc Tessellation", EditSetOptions.Instance, EditSetOptions.ArcTessellationProperty)));
-            // The geometry panel comes first: the style and label panels follow its selection.
-            tab.Panels.Add(Panel("Style", new StyleTabGeometryPanelContext(), new StyleTabStylePanelContext(),
-                new StyleTabLabelPanelContext { Name = "LabelForVector" }, new StyleTabLabelPanelContext { Name = "LabelForText" }));
             ribbon.Tabs.Add(tab);
+
+            // The contextual style tab. The geometry panel comes first: the style and label panels
+            // follow its selection.
+            RibbonTab styleTab = new RibbonTab { Id = "ACMAP_STYLE_TAB", Title = "Style", IsContextualTab = true, IsVisible = false };
+            styleTab.Panels.Add(Panel("Geometry", new StyleTabGeometryPanelContext()));
+            styleTab.Panels.Add(Panel("Style", new StyleTabStylePanelContext()));
+            StyleTabLabelPanelContext labelForVector = new StyleTabLabelPanelContext { Name = "LabelForVector" };
+            RibbonPanel vectorLabels = Panel("Label", labelForVector);
+            RibbonPanel textLabels = Panel("Label", new StyleTabLabelPanelContext { Name = "LabelForText" });
+            styleTab.Panels.Add(vectorLabels);
+            styleTab.Panels.Add(textLabels);
+            ribbon.Tabs.Add(styleTab);
+            // Runs after the style tab has synced its panels with the new layer, so their views are
+            // built with the layer current.
+            StyleRibbonInfoAccessor.SelectedLayerChanged += delegate
+            {
+                vectorLabels.IsVisible = StyleRibbonTabContextManager.CurrentStyleTab.LabelPanelContext == labelForVector;
+                textLabels.IsVisible = !vectorLabels.IsVisible;
+                styleTab.IsVisible = StyleRibbonInfoAccessor.CurrentVectorLayerDef != null;
+            };
         }
 
         public void Terminate()

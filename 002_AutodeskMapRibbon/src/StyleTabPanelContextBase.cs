@@ -33,21 +33,6 @@ namespace Autodesk.Map.Ribbon
             }
         }
 
-        public new string Name
-        {
-            get { return base.Name; }
-            set
-            {
-                base.Name = value;
-                OnPropertyChanged("Name");
-            }
-        }
-
-        protected virtual void OnPropertyChanged(string propertyName)
-        {
-            NotifyPropertyChanged(propertyName);
-        }
-
         protected virtual void OnInitialized(object sender, EventArgs e)
         {
         }

@@ -11,13 +11,14 @@ namespace Autodesk.Map.Ribbon
     public class SymbolEditingPanelContext : ViewModelBase
     {
         private Visibility visibility = Visibility.Collapsed;
+        private SimpleSymbolDefinitionContext selectedSimpleSymbolDefinition;
 
+        /// <summary>
+        /// The geometry type is the one the holding panel shows this editing panel for.
+        /// </summary>
         public SymbolEditingPanelContext(GeometryContextType geometryType)
         {
-            GeometryType = geometryType;
         }
-
-        public GeometryContextType GeometryType { get; private set; }
 
         public Visibility Visibility
         {
@@ -29,7 +30,15 @@ namespace Autodesk.Map.Ribbon
             }
         }
 
-        public SimpleSymbolDefinitionContext SelectedSimpleSymbolDefinition { get; set; }
+        public SimpleSymbolDefinitionContext SelectedSimpleSymbolDefinition
+        {
+            get { return selectedSimpleSymbolDefinition; }
+            set
+            {
+                selectedSimpleSymbolDefinition = value;
+                OnPropertyChanged("SelectedSimpleSymbolDefinition");
+            }
+        }
     }
 
     /// <summary>

@@ -13,9 +13,20 @@ namespace Autodesk.Windows
     /// <summary>An item on the ribbon; the host shows it through the data template for its type.</summary>
     public class RibbonItem : INotifyPropertyChanged
     {
+        private string name;
+        private string text;
+
         public string Id { get; set; }
-        public string Name { get; set; }
-        public string Text { get; set; }
+        public string Name
+        {
+            get { return name; }
+            set { if (name != value) { name = value; OnPropertyChanged("Name"); } }
+        }
+        public string Text
+        {
+            get { return text; }
+            set { if (text != value) { text = value; OnPropertyChanged("Text"); } }
+        }
         public string Description { get; set; }
         public RibbonItemResizeStyles ResizeStyle { get; set; }
         /// <summary>The binding that the host's control applies to its enabled state.</summary>
@@ -33,6 +44,9 @@ namespace Autodesk.Windows
         public event PropertyChangedEventHandler PropertyChanged;
 
         protected void NotifyPropertyChanged(string propertyName) => PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
+
+        /// <summary>Raised by the item's own property setters; a derived item may act on it.</summary>
+        protected virtual void OnPropertyChanged(string propertyName) => NotifyPropertyChanged(propertyName);
     }
 
     public class RibbonToggleButton : RibbonItem
@@ -57,12 +71,16 @@ namespace Autodesk.Windows
     public class RibbonPanel
     {
         public RibbonPanelSource Source { get; set; }
+        public bool IsVisible { get; set; } = true;
     }
 
     public class RibbonTab
     {
         public string Id { get; set; }
         public string Title { get; set; }
+        /// <summary>A contextual tab is shown only while its IsVisible is set.</summary>
+        public bool IsContextualTab { get; set; }
+        public bool IsVisible { get; set; } = true;
         public ObservableCollection<RibbonPanel> Panels { get; } = new ObservableCollection<RibbonPanel>();
     }
 
