@@ -120,7 +120,7 @@ Public Class CoverAndSlope
 
         Dim dTargetMaximumCover As Double
         dTargetMaximumCover = currentPipe.MaximumCover
-        dRequiredMax_cover = CDbl(Format(dRequiredMax_cover, "#.00"))
+        dTargetMaximumCover = CDbl(Format(dTargetMaximumCover, "#.00"))
         networkState.SetDoubleOnCurrentPart(sMaxCoverKey, dTargetMaximumCover)
 
         If Utilities.FuzzyGreaterThan(dTargetMaximumCover, dRequiredMax_cover) Then

@@ -29,7 +29,7 @@ Public Class PipeToPipeMatch
         Dim pipeMatchValue As Double = lParamLongs.Value(pipeMatchKey)
 
         ' Return if the link structure isn't an okay structure
-        Dim dbLinkStructure As [Structure] = CType(Utilities.CreateReadOnlyEntity(dbCurrentPipe.StartStructureId), [Structure])
+        Dim dbLinkStructure As [Structure] = CType(Utilities.CreateWritableEntity(dbCurrentPipe.StartStructureId), [Structure])
         ' A pipe with no start structure is left as is.
         If dbLinkStructure Is Nothing Then Exit Sub ' A pre-existing link in the drawing with no structure?!!!  We can't resolve anything.
 

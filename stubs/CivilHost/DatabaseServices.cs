@@ -13,7 +13,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal ObjectId(Database database, long handle) { Database = database; Handle = handle; }
         public static readonly ObjectId Null = default;
         public bool IsNull => Database == null;
-        public DBObject GetObject(OpenMode mode) => IsNull ? null : Database.Objects[Handle];
+        public DBObject GetObject(OpenMode mode)
+        {
+            if (IsNull) return null;
+            var obj = Database.Objects[Handle];
+            if (mode == OpenMode.ForWrite) obj.IsWriteEnabled = true;
+            return obj;
+        }
         public bool Equals(ObjectId other) => Database == other.Database && Handle == other.Handle;
         public override bool Equals(object obj) => obj is ObjectId other && Equals(other);
         public override int GetHashCode() => Handle.GetHashCode();
@@ -24,6 +30,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public class DBObject
     {
         public ObjectId ObjectId { get; internal set; }
+        /// <summary>Set once the object is opened for write; it stays so while the drawing is in memory.</summary>
+        internal bool IsWriteEnabled { get; set; }
     }
 
     public class Database

@@ -92,9 +92,10 @@ namespace Autodesk.Civil.PipeNetwork.DatabaseServices
             pipe.FlowDirection == FlowDirectionType.StartToEnd ? pipe.EndStructureId == id : pipe.StartStructureId == id;
 
         /// <summary>Sets the sump from the lowest invert of the connected pipes: its elevation from the
-        /// depth, or its depth from the elevation, by ControlSumpBy.</summary>
+        /// depth, or its depth from the elevation, by ControlSumpBy. The structure must be open for write.</summary>
         public void ResizeByPipeDepths()
         {
+            if (!IsWriteEnabled) throw new InvalidOperationException("The structure is not open for write.");
             var inverts = Pipes.Select(p => (p.StartStructureId == ObjectId ? p.StartPoint.Z : p.EndPoint.Z) - p.InnerDiameterOrWidth / 2.0).ToList();
             if (inverts.Count == 0) return;
             if (ControlSumpBy == StructureControlSumpType.Depth) SumpElevation = inverts.Min() - SumpDepth;
