@@ -56,7 +56,7 @@ Public Class UrbanReplaceCurbGutter2
                 .DisplayName = "6991"
             End With
 
-            With .Add("Outside Edge of Sidewalk Profile", 5)
+            With .Add("Inside Edge of Sidewalk Profile", 5)
                 .DisplayName = "6992"
             End With
 
@@ -481,7 +481,7 @@ Public Class UrbanReplaceCurbGutter2
 
             Dim sidewalkProfileTarget As SlopeElevationTarget = Nothing
             Try
-                sidewalkProfileTarget = paramsTarget.Value("Outside Edge of Sidewalk Profile")
+                sidewalkProfileTarget = paramsTarget.Value("Inside Edge of Sidewalk Profile")
             Catch
                 sidewalkProfileTarget = Nothing
             End Try
@@ -490,7 +490,7 @@ Public Class UrbanReplaceCurbGutter2
                 Try
                     sidewalkElevation = sidewalkProfileTarget.GetElevation(alignmentId, origin.Station, Utilities.GetSide(CInt(side))) - origin.Elevation
                 Catch
-                    Utilities.RecordWarning(corridorState, CorridorError.LogicalNameNotFound, "Outside Edge of Sidewalk Profile", "UrbanReplaceCurbGutter2")
+                    Utilities.RecordWarning(corridorState, CorridorError.LogicalNameNotFound, "Inside Edge of Sidewalk Profile", "UrbanReplaceCurbGutter2")
                 End Try
             Else
                 ' Surface elevation is used only when no marked point was found, because a marked
@@ -630,6 +630,8 @@ Public Class UrbanReplaceCurbGutter2
         ' (-3)(-0.08333)/(-2) = -1.285. The divisor os(5) - os(6) is never zero because dimB and
         ' dimE are both positive.
         el(9) = el(6) + (os(9) - os(6)) * (el(5) - el(6)) / (os(5) - os(6))
+        ' First taken below point 9, then below point 8 once its offset is known.
+        el(8) = el(7) + Abs(os(9) - os(7)) * subbaseSlope
         os(8) = os(9) + sideMult * (el(9) - el(8)) / VerticalSlopeDefault
         ' The subbase bottom runs from point 7, under the flange, at subbaseSlope per unit of
         ' horizontal distance. The Abs makes the slope sign independent of side, so -0.02 always
@@ -784,8 +786,8 @@ Public Class UrbanReplaceCurbGutter2
 
         'Set return values as properties for them to be persistent in the object
         paramsLong.Add("Side", CInt(side))
-        ' This stores the drawn flange offset, which is relative to the origin and signed by side.
-        paramsDouble.Add("FlangePointOffset", os(1))
+        ' This stores the entered flange offset, unsigned, as the next draw reads it.
+        paramsDouble.Add("FlangePointOffset", Abs(flangePointOffset))
         paramsString.Add("SidewalkPoint", sidewalkPoint)
         paramsString.Add("MarkInsidePoint", markInsidePoint)
         paramsDouble.Add("SubbaseDepth", subbaseDepth)

@@ -13,7 +13,7 @@ Public Class CurbTests
     Public Sub DeclaresLogicalNamesInputsAndOutputs()
         Dim state As CorridorState = Run("mode Layout")
         Assert.Equal(2, state.ParamsLong.Value("Inside Edge of Sidewalk Alignment"))
-        Assert.Equal(5, state.ParamsLong.Value("Outside Edge of Sidewalk Profile"))
+        Assert.Equal(5, state.ParamsLong.Value("Inside Edge of Sidewalk Profile"))
         Assert.Equal(1, state.ParamsLong.Value("EGTopSurf"))
         Assert.Equal(2, state.ParamsLong.Value("SubbaseSlopeMethod"))
         Assert.Equal("NONE", state.ParamsString.Value("SidewalkPoint"))
@@ -33,6 +33,10 @@ Public Class CurbTests
         Assert.Equal("Top,Datum,Sod", state.Links(11).Codes.ToString())
         Assert.Equal(-0.02, Output(state, "Sod Strip Slope"), 6)
         Assert.Equal(0.0625, Output(state, "Gutter Slope"), 4)
+        ' On the left, off the alignment, the entered offset is kept for the next draw.
+        state = Run("mode Layout", "long 1 Side", "origin 100 2 100")
+        Assert.Equal(-12.0, state.Points(0).Offset, 6)
+        Assert.Equal(10.0, state.ParamsDouble.Value("FlangePointOffset"))
     End Sub
 
     <Fact>
@@ -54,7 +58,7 @@ Public Class CurbTests
         Assert.Equal(3.0, state.Points(9).Offset, 6)
         Assert.Equal(0.6, state.Points(9).Elevation, 6)
         Assert.Equal(12.0, state.Points(0).Offset, 6)
-        state = Run(Ground, BackOfCurb, "elevationtarget 0:100.4,1000:100.4 Outside Edge of Sidewalk Profile")
+        state = Run(Ground, BackOfCurb, "elevationtarget 0:100.4,1000:100.4 Inside Edge of Sidewalk Profile")
         Assert.Equal(0.4, state.Points(9).Elevation, 6)
     End Sub
 
