@@ -412,11 +412,10 @@ namespace Autodesk.Map.Ribbon
                         str = str.Substring(2, str.Length - 2);
                     }
 
-                    // Only FormatException is caught below; more than eight significant hex digits
-                    // raise OverflowException to the caller.
+                    // A value past 32 bits, in decimal or in hex, gives defaultBrush too.
                     colorInt = UInt32.Parse(str, System.Globalization.NumberStyles.HexNumber);
                 }
-                catch (FormatException)
+                catch (Exception ex) when (ex is FormatException || ex is OverflowException)
                 {
                     // couldn't figure out  - return the default color
                     return this.defaultBrush;

@@ -43,15 +43,15 @@ namespace Autodesk.Map.Ribbon
                     return null;
 
                 GeometryContextType geoType = GeometryTypeButtonContext.CurrentGeomType;
-                if (geoType == GeometryContextType.Point)
+                if (geoType == GeometryContextType.kGeomPointContext)
                 {
                     csViewModel = vecSrContext.CurrentPointTypeStyle;
                 }
-                else if (geoType == GeometryContextType.Line)
+                else if (geoType == GeometryContextType.kGeomLineContext)
                 {
                     csViewModel = vecSrContext.CurrentLineTypeStyle;
                 }
-                else if (geoType == GeometryContextType.Polygon)
+                else if (geoType == GeometryContextType.kGeomPolygonContext)
                 {
                     csViewModel = vecSrContext.CurrentPolygonTypeStyle;
                 }

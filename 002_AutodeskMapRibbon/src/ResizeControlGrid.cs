@@ -43,6 +43,16 @@ namespace Autodesk.Map.Ribbon
                 e.Handled = true;
             }
         }
+        protected override void OnLostMouseCapture(MouseEventArgs e)
+        {
+            base.OnLostMouseCapture(e);
+            FrameworkElement source = e.Source as FrameworkElement;
+            // Capture lost before the release, as when the window is deactivated, ends the drag too.
+            if (source != null)
+            {
+                ResizeControl.EndResize.Execute(null, source);
+            }
+        }
         protected override void OnMouseMove(MouseEventArgs e)
         {
             base.OnMouseMove(e);

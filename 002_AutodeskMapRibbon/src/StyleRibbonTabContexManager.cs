@@ -113,7 +113,7 @@ namespace Autodesk.Map.Ribbon
 
                 // Otherwise, if the changed resource is the one the current vector layer points
                 // at, the existing definition is notified again.
-                if (tempVecLayer.ResourceId == resId.Name)
+                if (tempVecLayer.ResourceId == resId.ToString())
                 {//current layer def resource id == the resource that is changed
                     StyleRibbonInfoAccessor.NotifyCurrentLayerContentChangedByOthers(StyleRibbonInfoAccessor.CurrentLayerDef);//Notifies the layer is changed by others when the resource is changed
                     StyleRibbonInfoAccessor.IsChangedByRibbonSymbolCombo = false;
@@ -147,8 +147,11 @@ namespace Autodesk.Map.Ribbon
                         // the same name may still load.
                         if (byteReader != null)
                         {
-                            LayerDefinition newLayerDef = new LayerDefinition(byteReader.ToString());
-                            StyleRibbonInfoAccessor.NotifyCurrentLayerContentChangedByOthers(newLayerDef);//Notifies the layer is changed by others when the resource is changed
+                            using (byteReader)
+                            {
+                                LayerDefinition newLayerDef = new LayerDefinition(byteReader.ToString());
+                                StyleRibbonInfoAccessor.NotifyCurrentLayerContentChangedByOthers(newLayerDef);//Notifies the layer is changed by others when the resource is changed
+                            }
                             break;
                         }
                     }
@@ -156,6 +159,10 @@ namespace Autodesk.Map.Ribbon
             }
             catch (Exception ex)
             {
+            }
+            finally
+            {
+                reader.Dispose();
             }
         }
 

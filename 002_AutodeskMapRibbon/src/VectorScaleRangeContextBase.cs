@@ -208,9 +208,9 @@ namespace Autodesk.Map.Ribbon
                     ruleIndex++;
                     if (ruleGeomType == GeometryContextType.eMgNone)
                     {
-                        // If no rule of this style has a geometry, the whole rebuild ends here:
-                        // later styles are not listed and no SymbolItems change is raised.
-                        return;
+                        // If no rule of this style has a geometry, the style is skipped and the
+                        // rebuild goes on with the next one.
+                        continue;
                     }
 
                     foreach (CompositeRuleViewModel ruleItem in cStyle.Rules)
@@ -391,7 +391,7 @@ namespace Autodesk.Map.Ribbon
                     displayText = string.Format("{0}{1}", Properties.Resources.Element, i + 1);
                     if (IsSimpleSymbolInstanceWorthRendering(symbolInst.SubSymbolDefinitions[i], isForLabel))
                     {
-                        AddSingleGraphicNode(treeLevel, symbolInst.SubSymbolDefinitions[i], mgRuleVM, ownerRibbonTab, compTreeNode, displayText);
+                        AddSingleGraphicNode(treeLevel + 1, symbolInst.SubSymbolDefinitions[i], mgRuleVM, ownerRibbonTab, compTreeNode, displayText);
                     }
                 }
             }

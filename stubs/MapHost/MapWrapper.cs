@@ -163,6 +163,7 @@ namespace OSGeo.MapGuide
         /// <summary>A resource id such as Library://Folder/Name.LayerDefinition.</summary>
         public MgResourceIdentifier(string id)
         {
+            this.id = id;
             var last = id.Substring(id.LastIndexOf('/') + 1);
             var dot = last.LastIndexOf('.');
             Name = dot < 0 ? last : last.Substring(0, dot);
@@ -170,6 +171,9 @@ namespace OSGeo.MapGuide
         }
         public string Name { get; }
         public string ResourceType { get; }
+        private readonly string id;
+        /// <summary>The whole resource id.</summary>
+        public override string ToString() => id;
     }
 
     public class MgByteReader : IDisposable

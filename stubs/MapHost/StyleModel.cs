@@ -14,7 +14,7 @@ namespace Autodesk.Gis.ObjectModels.LayerDefinition
     {
         kGeomInvalidContext = 0, NoGeometry = 0, eMgNone = 0,
         kGeomPointContext = 1, Point = 1, eMgPoint = 1,
-        kGeomLineContext = 2, Line = 2, LineString = 2, eMgLine = 2,
+        kGeomLineContext = 2, LineString = 2, eMgLine = 2,
         kGeomPolygonContext = 3, Polygon = 3, eMgArea = 3,
     }
 
@@ -114,7 +114,7 @@ namespace Autodesk.Gis.UI.EnhancedStyleEditor.ViewModel
         public bool IsTextSymbol { get; set; }
         public bool IsImageSymbol { get; set; }
         public bool IsPointSymbol => GeometryContext == GeometryContextType.Point;
-        public bool IsLineSymbol => GeometryContext == GeometryContextType.Line;
+        public bool IsLineSymbol => GeometryContext == GeometryContextType.LineString;
         public bool IsAreaSymbol => GeometryContext == GeometryContextType.Polygon;
     }
 
