@@ -21,13 +21,13 @@ Public Class CoverAndSlope
         ' it is Nothing, so changing AndAlso to And would throw on the first pipe. All four
         ' keys must exist, or no adjustment is made.
         If networkState.IsInLayoutMode And Not (bIsOnFirstPipe) _
-            AndAlso (Utilities.LongMapContainsKey(dbLinkStructure.ParamsLong, networkState.RuleResourceString("131")) _
-            And Utilities.DoubleMapContainsKey(dbLinkStructure.ParamsDouble, networkState.RuleResourceString("125")) _
+            AndAlso (Utilities.LongMapContainsKey(dbLinkStructure.ParamsLong, networkState.RuleResourceString(RuleStringResource.STR_DROP_REFERENCE_LOCATION)) _
+            And Utilities.DoubleMapContainsKey(dbLinkStructure.ParamsDouble, networkState.RuleResourceString(RuleStringResource.STR_DROP_VALUE)) _
             And Utilities.DoubleMapContainsKey(dbLinkStructure.ParamsDouble, "OuterDiameterOrWidth") _
             And Utilities.DoubleMapContainsKey(dbLinkStructure.ParamsDouble, "LastPipeWallThickness")) Then
 
-            Dim pipeCover As Long = dbLinkStructure.ParamsLong.Value(networkState.RuleResourceString("131"))
-            Dim linkCover As Double = dbLinkStructure.ParamsDouble.Value(networkState.RuleResourceString("125"))
+            Dim pipeCover As Long = dbLinkStructure.ParamsLong.Value(networkState.RuleResourceString(RuleStringResource.STR_DROP_REFERENCE_LOCATION))
+            Dim linkCover As Double = dbLinkStructure.ParamsDouble.Value(networkState.RuleResourceString(RuleStringResource.STR_DROP_VALUE))
             Dim lastOuterDiameterOfWidth As Double = dbLinkStructure.ParamsDouble.Value("OuterDiameterOrWidth")
             Dim lastWallThickness As Double = dbLinkStructure.ParamsDouble.Value("LastPipeWallThickness")
 
@@ -89,10 +89,10 @@ Public Class CoverAndSlope
 
 
         Dim errString As String
-        Dim sMaxSlopeKey As String = networkState.RuleResourceString("107")
-        Dim sMinSlopeKey As String = networkState.RuleResourceString("106")
-        Dim sMaxCoverKey As String = networkState.RuleResourceString("112")
-        Dim sMinCoverKey As String = networkState.RuleResourceString("111")
+        Dim sMaxSlopeKey As String = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_SLOPE)
+        Dim sMinSlopeKey As String = networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_SLOPE)
+        Dim sMaxCoverKey As String = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_COVER)
+        Dim sMinCoverKey As String = networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_COVER)
 
         ' Slope limits are stored as percent and divided by 100 to compare with the pipe's
         ' ratio slope, so 2.0 becomes 0.02.
@@ -114,7 +114,7 @@ Public Class CoverAndSlope
 
         ' The error is only ever set here, never cleared, when the cover is within range.
         If Utilities.FuzzyLessThan(dTargetMinimumCover, dRequiredMin_cover) Then
-            errString = networkState.RuleResourceString("145")
+            errString = networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_COVER_IS_EXCEEDED)
             networkState.SetErrorMsgOnCurrentPart(sMinCoverKey, errString)
         End If
 
@@ -124,7 +124,7 @@ Public Class CoverAndSlope
         networkState.SetDoubleOnCurrentPart(sMaxCoverKey, dTargetMaximumCover)
 
         If Utilities.FuzzyGreaterThan(dTargetMaximumCover, dRequiredMax_cover) Then
-            errString = networkState.RuleResourceString("146")
+            errString = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_COVER_IS_EXCEEDED)
             networkState.SetErrorMsgOnCurrentPart(sMaxCoverKey, errString)
         End If
 
@@ -146,7 +146,7 @@ Public Class CoverAndSlope
         dTargetAbsoluteSlope = Math.Abs(dTargetSlope)
         ' We cant really Apply the reverse slope in a structure. We could Apply it to a link though ??? 
         If Utilities.FuzzyGreaterThan(dTargetAbsoluteSlope, dRequiredMax_slope) Then
-            errString = networkState.RuleResourceString("147")
+            errString = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_SLOPE_IS_EXCEEDED)
             networkState.SetErrorMsgOnCurrentPart(sMaxSlopeKey, errString)
         End If
 
@@ -155,7 +155,7 @@ Public Class CoverAndSlope
         ' We cant really Apply the reverse slope in a structure. We could Apply it to a link though ??? 
         dTargetAbsoluteSlope = Math.Abs(dTargetSlope)
         If Utilities.FuzzyLessThan(dTargetAbsoluteSlope, dRequiredMin_slope) Then
-            errString = networkState.RuleResourceString("148")
+            errString = networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_SLOPE_IS_EXCEEDED)
             networkState.SetErrorMsgOnCurrentPart(sMinSlopeKey, errString)
         End If
 

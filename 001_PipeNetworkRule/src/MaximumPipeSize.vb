@@ -16,7 +16,7 @@ Public Class MaximumPipeSize
 
         Dim errString As String
 
-        Dim sMaxSizeKey As String = networkState.RuleResourceString("140")
+        Dim sMaxSizeKey As String = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_PIPE_DIAMETER_OR_WIDTH)
         ' Get the "Maximum Pipe Inner Diameter Or Width" value from the parameter block for this structure
         Dim dMaxDiameterOrWidth As Double
         ' The limit on inner size comes from the parameter block of the current structure, not
@@ -62,7 +62,7 @@ Public Class MaximumPipeSize
         networkState.SetDoubleOnCurrentPart(sMaxSizeKey, dMaxDiameter)
 
         If diameterOrWidthExceeded Then
-            errString = networkState.RuleResourceString("149")
+            errString = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_PIPE_SIZE_IS_EXCEEDED)
             networkState.SetErrorMsgOnCurrentPart(sMaxSizeKey, errString)
         End If
 

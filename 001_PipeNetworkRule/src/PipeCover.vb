@@ -18,13 +18,13 @@ Public Class PipeCover
         ' And binds tighter than AndAlso, so dbLinkStructure is only dereferenced when it is
         ' not Nothing. The adjustment needs all four keys to be present.
         If networkState.IsInLayoutMode And Not (bIsOnFirstPipe) _
-            AndAlso (Utilities.LongMapContainsKey(dbLinkStructure.ParamsLong, networkState.RuleResourceString("131")) _
-            And Utilities.DoubleMapContainsKey(dbLinkStructure.ParamsDouble, networkState.RuleResourceString("125")) _
+            AndAlso (Utilities.LongMapContainsKey(dbLinkStructure.ParamsLong, networkState.RuleResourceString(RuleStringResource.STR_DROP_REFERENCE_LOCATION)) _
+            And Utilities.DoubleMapContainsKey(dbLinkStructure.ParamsDouble, networkState.RuleResourceString(RuleStringResource.STR_DROP_VALUE)) _
             And Utilities.DoubleMapContainsKey(dbLinkStructure.ParamsDouble, "OuterDiameterOrWidth") _
             And Utilities.DoubleMapContainsKey(dbLinkStructure.ParamsDouble, "LastPipeWallThickness")) Then
 
-            Dim pipeCover As Long = dbLinkStructure.ParamsLong.Value(networkState.RuleResourceString("131"))
-            Dim linkCover As Double = dbLinkStructure.ParamsDouble.Value(networkState.RuleResourceString("125"))
+            Dim pipeCover As Long = dbLinkStructure.ParamsLong.Value(networkState.RuleResourceString(RuleStringResource.STR_DROP_REFERENCE_LOCATION))
+            Dim linkCover As Double = dbLinkStructure.ParamsDouble.Value(networkState.RuleResourceString(RuleStringResource.STR_DROP_VALUE))
 
             Dim lastOuterDiameterOfWidth As Double = dbLinkStructure.ParamsDouble.Value("OuterDiameterOrWidth")
             Dim lastWallThickness As Double = dbLinkStructure.ParamsDouble.Value("LastPipeWallThickness")
@@ -90,8 +90,8 @@ Public Class PipeCover
         ' the cover keys are left as they were.
         If surface Is Nothing Then Exit Sub
 
-        Dim sMaxCoverKey As String = networkState.RuleResourceString("112")
-        Dim sMinCoverKey As String = networkState.RuleResourceString("111")
+        Dim sMaxCoverKey As String = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_COVER)
+        Dim sMinCoverKey As String = networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_COVER)
 
         Dim dRequiredMin_cover As Double = dParamDoubles.Value(sMinCoverKey)
         Dim dRequiredMax_cover As Double = dParamDoubles.Value(sMaxCoverKey)
@@ -123,11 +123,11 @@ Public Class PipeCover
         ' The message is always written, empty when the cover holds, so it follows the latest
         ' validation. CoverAndSlope only ever sets it.
         sErrorMessage = ""
-        If bIsViolatingMinCover = True Then sErrorMessage = networkState.RuleResourceString("145")
+        If bIsViolatingMinCover = True Then sErrorMessage = networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_COVER_IS_EXCEEDED)
         networkState.SetErrorMsgOnCurrentPart(sMinCoverKey, sErrorMessage)
 
         sErrorMessage = ""
-        If bIsViolatingMaxCover = True Then sErrorMessage = networkState.RuleResourceString("146")
+        If bIsViolatingMaxCover = True Then sErrorMessage = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_COVER_IS_EXCEEDED)
         networkState.SetErrorMsgOnCurrentPart(sMaxCoverKey, sErrorMessage)
 
     End Sub

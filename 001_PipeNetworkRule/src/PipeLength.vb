@@ -16,8 +16,8 @@ Public Class PipeLength
         Dim sPipeMaxLengthKey As String = Nothing
         Dim sPipeMinLengthKey As String = Nothing
 
-        sPipeMaxLengthKey = networkState.RuleResourceString("120")
-        sPipeMinLengthKey = networkState.RuleResourceString("121")
+        sPipeMaxLengthKey = networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_LENGTH)
+        sPipeMinLengthKey = networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_LENGTH)
 
         ' Set the modified Pipe length...
         ' Get the length of the current pipe...
@@ -37,7 +37,7 @@ Public Class PipeLength
             ' Get the error message text for the prompt
             Dim errorString As String = Nothing
             ' The message is the resource text with the overshoot appended directly after it.
-            errorString = networkState.RuleResourceString("150") & CStr(dTargetMaxLength)
+            errorString = networkState.RuleResourceString(RuleStringResource.STR_EXCEEDS_THE_MAXIMUM_PIPE_LENGTH_BY) & CStr(dTargetMaxLength)
 
             ' Set the error message against a specific parameter value for display on
             ' the user Pipe InputForm 

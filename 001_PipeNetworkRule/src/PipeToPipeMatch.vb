@@ -22,8 +22,8 @@ Public Class PipeToPipeMatch
 
         ' WHITE LIST PARAM UPDATE Step: 1
         ' WHITE LIST PARAM UPDATE Step: 2
-        Dim coverKey As String = networkState.RuleResourceString("125")
-        Dim pipeMatchKey As String = networkState.RuleResourceString("124")
+        Dim coverKey As String = networkState.RuleResourceString(RuleStringResource.STR_DROP_VALUE)
+        Dim pipeMatchKey As String = networkState.RuleResourceString(RuleStringResource.STR_MATCH_LOCATION)
 
         ' Load current values to be loaded into the db
         Dim pipeMatchValue As Double = lParamLongs.Value(pipeMatchKey)
@@ -143,7 +143,7 @@ Public Class PipeToPipeMatch
         ' Or evaluates both sides. The message is set when either end is not of PartType
         ' Structure.
         If dbDownstructure.PartType <> PartType.Structure Or dbUpstructure.PartType <> PartType.Structure Then
-            networkState.SetErrorMsgOnCurrentPart(networkState.RuleResourceString("123"), networkState.RuleResourceString("151"))
+            networkState.SetErrorMsgOnCurrentPart(networkState.RuleResourceString(RuleStringResource.STR_PIPE_TO_PIPE_MATCH), networkState.RuleResourceString(RuleStringResource.STR_RULE_APPLIES_TO_PIPE_ONLY_RUNS))
         End If
 
     End Sub

@@ -16,7 +16,7 @@ Public Class SetSumpDepth
         Dim dParamDoubles As ParamDoubleCollection = networkState.ParamsDouble()
 
         ' WHITE LIST PARAM UPDATE Step: 1
-        Dim sSumpDepthKey As String = networkState.RuleResourceString("142")
+        Dim sSumpDepthKey As String = networkState.RuleResourceString(RuleStringResource.STR_SUMP_DEPTH)
 
         ' WHITE LIST PARAM UPDATE Step: 2
         Dim dSumpDepth As Double = dParamDoubles.Value(sSumpDepthKey)
@@ -45,7 +45,7 @@ Public Class SetSumpDepth
         If currentStructure Is Nothing Then Exit Sub
 
         ' WHITE LIST PARAM UPDATE Step: 1
-        Dim sSumpDepth As String = networkState.RuleResourceString("142")
+        Dim sSumpDepth As String = networkState.RuleResourceString(RuleStringResource.STR_SUMP_DEPTH)
 
         ' Set the currently computed sump depth and save it in the the parameter
         ' Force this value to be displayed as a parameter in the Part's Input property sheet pane.

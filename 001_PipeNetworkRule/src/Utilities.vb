@@ -61,7 +61,7 @@ Public Class Utilities
         If coverOnly Then
             dFall = dbPipe.StartPoint.Z - dbPipe.EndPoint.Z
         Else
-            dFall = networkState.ParamsDouble.Value(networkState.RuleResourceString("106")) / 100.0 * dbPipe.Length2DCenterToCenter
+            dFall = networkState.ParamsDouble.Value(networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_SLOPE)) / 100.0 * dbPipe.Length2DCenterToCenter
         End If
         PlacePipe(networkState, dbPipe, dStart, dStart - dFall)
     End Sub
@@ -72,8 +72,8 @@ Public Class Utilities
     Public Shared Sub ApplyForSurface(ByVal networkState As PipeNetworkState, ByVal pipe As Pipe, ByVal surface As Autodesk.Civil.Land.DatabaseServices.Surface, ByVal coverOnly As Boolean)
         Dim dbPipe As Pipe = CType(CreateWritableEntity(pipe.ObjectId), Pipe)
         Dim params As ParamDoubleCollection = networkState.ParamsDouble
-        Dim dMinCover As Double = params.Value(networkState.RuleResourceString("111"))
-        Dim dMaxCover As Double = params.Value(networkState.RuleResourceString("112"))
+        Dim dMinCover As Double = params.Value(networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_COVER))
+        Dim dMaxCover As Double = params.Value(networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_COVER))
         Dim dRadius As Double = dbPipe.OuterDiameterOrWidth / 2.0
 
         Dim dStartGround As Double = surface.FindElevationAtXY(dbPipe.StartPoint.X, dbPipe.StartPoint.Y) - dRadius
@@ -86,8 +86,8 @@ Public Class Utilities
             dEnd = Math.Min(Math.Max(dEnd, dEndGround - dMaxCover), dEndGround - dMinCover)
         Else
             Dim dLength As Double = dbPipe.Length2DCenterToCenter
-            Dim dMinFall As Double = params.Value(networkState.RuleResourceString("106")) / 100.0 * dLength
-            Dim dMaxFall As Double = params.Value(networkState.RuleResourceString("107")) / 100.0 * dLength
+            Dim dMinFall As Double = params.Value(networkState.RuleResourceString(RuleStringResource.STR_MINIMUM_SLOPE)) / 100.0 * dLength
+            Dim dMaxFall As Double = params.Value(networkState.RuleResourceString(RuleStringResource.STR_MAXIMUM_SLOPE)) / 100.0 * dLength
             dEnd = Math.Max(Math.Min(dStart - dMinFall, dEndGround - dMinCover), dStart - dMaxFall)
         End If
         PlacePipe(networkState, dbPipe, dStart, dEnd)
