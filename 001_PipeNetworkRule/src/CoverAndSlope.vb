@@ -6,7 +6,7 @@ Public Class CoverAndSlope
 
     Protected Overrides Sub ApplyRuleImplement(ByVal networkState As PipeNetworkState)
 
-        ' Both checks above share the same cover adjustment, and the resulting
+        ' The cover adjustment below is the same as PipeCover's, and the resulting
         ' LastPipeElevation is handed to the surface step at the end of this method.
         If networkState Is Nothing Then Exit Sub
 
@@ -28,11 +28,11 @@ Public Class CoverAndSlope
 
             Dim pipeCover As Long = dbLinkStructure.ParamsLong.Value(networkState.RuleResourceString(RuleStringResource.STR_DROP_REFERENCE_LOCATION))
             Dim linkCover As Double = dbLinkStructure.ParamsDouble.Value(networkState.RuleResourceString(RuleStringResource.STR_DROP_VALUE))
-            Dim lastOuterDiameterOfWidth As Double = dbLinkStructure.ParamsDouble.Value("OuterDiameterOrWidth")
+            Dim lastOuterDiameterOrWidth As Double = dbLinkStructure.ParamsDouble.Value("OuterDiameterOrWidth")
             Dim lastWallThickness As Double = dbLinkStructure.ParamsDouble.Value("LastPipeWallThickness")
 
             ' Half the inner size: outer 0.50 and wall 0.05 give (0.50 - 0.10) / 2 = 0.20.
-            Dim lastInnerPipeRadiusOrHeight As Double = (lastOuterDiameterOfWidth - (lastWallThickness * 2.0)) / 2.0
+            Dim lastInnerPipeRadiusOrHeight As Double = (lastOuterDiameterOrWidth - (lastWallThickness * 2.0)) / 2.0
             Dim currentInnerPipeRadiusOrHeight As Double = (currentPipe.OuterDiameterOrWidth - (currentPipe.WallThickness * 2.0)) / 2.0
 
             ' With a pipe cover setting 0 (Off) the change inner diameter of the pipe change cover need only be applied if > 0

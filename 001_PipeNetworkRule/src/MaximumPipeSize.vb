@@ -28,10 +28,10 @@ Public Class MaximumPipeSize
         Dim dMaxDiameterOrWidthDifference As Double
         Dim dMaxDiameter As Double
         Dim diameterOrWidthExceeded As Boolean
-        Dim dActualDiameterOrWidth As Double
+        Dim dLargestDifference As Double
         Dim dModifiedDiameterOrWidth As Double
 
-        dActualDiameterOrWidth = 0.0
+        dLargestDifference = 0.0
         dMaxDiameter = 0.0
         diameterOrWidthExceeded = False
         'Get the inner diameter of the connected pipes
@@ -47,10 +47,10 @@ Public Class MaximumPipeSize
             If (currentPipe.InnerDiameterOrWidth() > dMaxDiameterOrWidth) Then
                 diameterOrWidthExceeded = True
                 dMaxDiameterOrWidthDifference = (currentPipe.InnerDiameterOrWidth() - dMaxDiameterOrWidth)
-                ' Keeps the pipe with the largest overshoot. dActualDiameterOrWidth starts at
+                ' Keeps the pipe with the largest overshoot. dLargestDifference starts at
                 ' 0.0, so the first exceeding pipe always qualifies.
-                If (dMaxDiameterOrWidthDifference > dActualDiameterOrWidth) Then
-                    dActualDiameterOrWidth = dMaxDiameterOrWidthDifference
+                If (dMaxDiameterOrWidthDifference > dLargestDifference) Then
+                    dLargestDifference = dMaxDiameterOrWidthDifference
                     dModifiedDiameterOrWidth = CDbl(Format(currentPipe.InnerDiameterOrWidth(), "#.00"))
                     networkState.SetDoubleOnCurrentPart(sMaxSizeKey, dModifiedDiameterOrWidth)
                 End If

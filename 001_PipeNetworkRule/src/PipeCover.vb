@@ -26,11 +26,11 @@ Public Class PipeCover
             Dim pipeCover As Long = dbLinkStructure.ParamsLong.Value(networkState.RuleResourceString(RuleStringResource.STR_DROP_REFERENCE_LOCATION))
             Dim linkCover As Double = dbLinkStructure.ParamsDouble.Value(networkState.RuleResourceString(RuleStringResource.STR_DROP_VALUE))
 
-            Dim lastOuterDiameterOfWidth As Double = dbLinkStructure.ParamsDouble.Value("OuterDiameterOrWidth")
+            Dim lastOuterDiameterOrWidth As Double = dbLinkStructure.ParamsDouble.Value("OuterDiameterOrWidth")
             Dim lastWallThickness As Double = dbLinkStructure.ParamsDouble.Value("LastPipeWallThickness")
 
             ' Half the inner size: outer 0.50 and wall 0.05 give 0.20.
-            Dim lastInnerPipeRadiusOrHeight As Double = (lastOuterDiameterOfWidth - (lastWallThickness * 2.0)) / 2.0
+            Dim lastInnerPipeRadiusOrHeight As Double = (lastOuterDiameterOrWidth - (lastWallThickness * 2.0)) / 2.0
             Dim currentInnerPipeRadiusOrHeight As Double = (currentPipe.OuterDiameterOrWidth - (currentPipe.WallThickness * 2.0)) / 2.0
 
             ' With a pipe cover setting 0 (Off) the change inner diameter of the pipe change cover need only be applied if > 0

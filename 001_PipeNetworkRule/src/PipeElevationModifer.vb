@@ -14,7 +14,7 @@ Public Class PipeElevationModifer
     Public Shared WriteOnly Property startElevation(ByVal c3dPipe As Pipe) As Double
         Set(ByVal newElevation As Double)
             With c3dPipe
-                ' Point3d is immutable, so the end point is replaced by a new one that keeps X and
+                ' Point3d is immutable, so the point is replaced by a new one that keeps X and
                 ' Y.
                 .StartPoint = New Autodesk.AutoCAD.Geometry.Point3d(.StartPoint.X, .StartPoint.Y, newElevation)
             End With

@@ -79,13 +79,10 @@ Public Class PipeToPipeMatch
         ' Get the Pipe's current slope
         Dim dSlope As Double = dbCurrentPipe.Slope
 
-        Dim value As Double
-        Dim value2 As Double
         ' The Long parameter is compared as a Double. Values other than 0, 1 or 2 skip all
         ' three blocks, but the flow-direction step below still runs.
         If pipeMatchValue = 0.0 Then
-            value = (dbPipe.EndPoint.Z + dLastPipeRadiusOrHeight)
-            PipeElevationModifer.startElevation(dbCurrentPipe) = value
+            PipeElevationModifer.startElevation(dbCurrentPipe) = dbPipe.EndPoint.Z + dLastPipeRadiusOrHeight
             ' Reads StartPoint.Z after the line above has run, so these two lines must keep
             ' their order.
             PipeElevationModifer.startElevation(dbCurrentPipe) = (dbCurrentPipe.StartPoint.Z - dPipeRadiusOrHeight - dLastCover)
@@ -97,8 +94,7 @@ Public Class PipeToPipeMatch
         ' Get the last Pipe's cover setting and the current cover setting
         ' To determine elevation decrease
         If pipeMatchValue = 2.0 Then
-            value2 = (dbPipe.EndPoint.Z - dLastPipeRadiusOrHeight)
-            PipeElevationModifer.startElevation(dbCurrentPipe) = value2
+            PipeElevationModifer.startElevation(dbCurrentPipe) = dbPipe.EndPoint.Z - dLastPipeRadiusOrHeight
             ' Reads StartPoint.Z after the line above has run, so the order matters here too.
             PipeElevationModifer.startElevation(dbCurrentPipe) = (dbCurrentPipe.StartPoint.Z + dPipeRadiusOrHeight - dLastCover)
         End If
