@@ -660,7 +660,7 @@ Public Class LaneOutsideSuperLayerVaryingWidth
         ' ExtraWidthExists stays True unless a width target is bound. False means the lane
         ' width is taken from the target.
         Dim ExtraWidthExists As Boolean = True
-        Dim lngWidthTarget As WidthOffsetTarget = Nothing
+        Dim oWidthTarget As WidthOffsetTarget = Nothing
 
         ' In Layout mode no targets are resolved, so the input width and the default slope are
         ' always used.
@@ -668,7 +668,7 @@ Public Class LaneOutsideSuperLayerVaryingWidth
             Try
                 ' A bound width target sets ExtraWidthExists to False, which is what triggers
                 ' the width recalculation below. If the lookup fails, the flag stays True.
-                lngWidthTarget = ParamsWidthTarget.Value("LaneWidth")
+                oWidthTarget = ParamsWidthTarget.Value("LaneWidth")
                 ExtraWidthExists = False
             Catch
             End Try
@@ -682,11 +682,11 @@ Public Class LaneOutsideSuperLayerVaryingWidth
         SideSign = 1.0 'side variable to handle mirroring about the crownline (1=Right, -1=Left)
         If SubassemblySide = 1 Then SideSign = -1.0
 
-        Dim LaneOffsetAt As Alignment = Nothing
+        Dim oAlignment As Alignment = Nothing
         Dim Origin As PointInMem = New PointInMem
-        Dim dblLaneOffsetAtStationNoGP As Double, dblLaneOffsetAtStationNoGP_A As Double, dblLaneOffsetAtStationNoGP_B As Double
-        Dim AlignmentOrIDAt As ObjectId
-        Utilities.GetAlignmentAndOrigin(corridorState, AlignmentOrIDAt, Origin)
+        Dim dblTargetOffset As Double, dblTargetX As Double, dblTargetY As Double
+        Dim AlignmentId As ObjectId
+        Utilities.GetAlignmentAndOrigin(corridorState, AlignmentId, Origin)
 
         Dim dblCrossSlope As Double
         Dim OverrideExists As Boolean = False
@@ -698,15 +698,15 @@ Public Class LaneOutsideSuperLayerVaryingWidth
         If corridorState.Mode <> CorridorMode.Layout Then
             ' The alignment is opened only outside Layout mode, where the superelevation
             ' lookup needs it.
-            LaneOffsetAt = CType(tm.GetObject(AlignmentOrIDAt, OpenMode.ForRead, False), Alignment)
+            oAlignment = CType(tm.GetObject(AlignmentId, OpenMode.ForRead, False), Alignment)
 
             If ExtraWidthExists = False Then
                 ' VB binds And tighter than Or, so the test below reads as (target inside the
                 ' origin on the left) Or (target inside the origin on the right). The
                 ' insertion point must lie on the inner side of the width target.
-                If Utilities.CalcAlignmentOffsetToThisAlignment(AlignmentOrIDAt, Origin.Station, lngWidthTarget, Utilities.GetSide(CInt(SubassemblySide)), dblLaneOffsetAtStationNoGP, dblLaneOffsetAtStationNoGP_A, dblLaneOffsetAtStationNoGP_B) = True Then
+                If Utilities.CalcAlignmentOffsetToThisAlignment(AlignmentId, Origin.Station, oWidthTarget, Utilities.GetSide(CInt(SubassemblySide)), dblTargetOffset, dblTargetX, dblTargetY) = True Then
                     'Width target exists but insertion point is not within the width target limits
-                    If dblLaneOffsetAtStationNoGP > Origin.Offset And SubassemblySide = 1 Or dblLaneOffsetAtStationNoGP < Origin.Offset And SubassemblySide = 0 Then
+                    If dblTargetOffset > Origin.Offset And SubassemblySide = 1 Or dblTargetOffset < Origin.Offset And SubassemblySide = 0 Then
                         ' An error is recorded and the sub exits before any output parameter,
                         ' point, link or shape is added for this station.
                         Utilities.RecordError(corridorState, CorridorError.PointOutsideOfGeometryTarget, "Width alignment", "LaneOutsideSuperLayerVaryingWidth")
@@ -714,13 +714,13 @@ Public Class LaneOutsideSuperLayerVaryingWidth
                     Else
                         ' A target exactly at the insertion point means a zero width. The sub
                         ' exits without recording anything and draws nothing.
-                        If dblLaneOffsetAtStationNoGP = Origin.Offset Then 'the target is at the corridor insertion point
+                        If dblTargetOffset = Origin.Offset Then 'the target is at the corridor insertion point
                             Exit Sub
                         End If
                         ' Example: an origin offset of 10 and a target offset of 22 on the
                         ' right give a lane 12 wide. On the left, -10 and -22 give the same
                         ' 12.
-                        dblLaneWidth = Math.Abs(dblLaneOffsetAtStationNoGP - Origin.Offset)
+                        dblLaneWidth = Math.Abs(dblTargetOffset - Origin.Offset)
                     End If
                 Else
                     ' When no offset can be found at this station, a warning is recorded and
@@ -735,10 +735,10 @@ Public Class LaneOutsideSuperLayerVaryingWidth
             ' elevation target may overwrite dblCrossSlope next.
             Try
                 If SubassemblySide = 1 Then
-                    dblCrossSlope = LaneOffsetAt.GetCrossSlopeAtStation(Origin.Station, SuperelevationCrossSegmentType.LeftOutLaneCrossSlope, True)
+                    dblCrossSlope = oAlignment.GetCrossSlopeAtStation(Origin.Station, SuperelevationCrossSegmentType.LeftOutLaneCrossSlope, True)
                     lngSegmentType = SuperelevationCrossSegmentType.LeftOutLaneCrossSlope
                 Else
-                    dblCrossSlope = LaneOffsetAt.GetCrossSlopeAtStation(Origin.Station, SuperelevationCrossSegmentType.RightOutLaneCrossSlope, True)
+                    dblCrossSlope = oAlignment.GetCrossSlopeAtStation(Origin.Station, SuperelevationCrossSegmentType.RightOutLaneCrossSlope, True)
                     lngSegmentType = SuperelevationCrossSegmentType.RightOutLaneCrossSlope
                 End If
                 dblXsectionSlope = dblCrossSlope
@@ -761,7 +761,7 @@ Public Class LaneOutsideSuperLayerVaryingWidth
                     ' Example: an origin elevation of 100.00, a target elevation of 100.30 and
                     ' a width of 12 give a slope of 0.025. This runs after the width target so
                     ' it divides by the final width, and it replaces any superelevation slope.
-                    dblCrossSlope = (ElevationTarget.GetElevation(AlignmentOrIDAt, Origin.Station, Utilities.GetSide(CInt(SubassemblySide))) - Origin.Elevation) / dblLaneWidth
+                    dblCrossSlope = (ElevationTarget.GetElevation(AlignmentId, Origin.Station, Utilities.GetSide(CInt(SubassemblySide))) - Origin.Elevation) / dblLaneWidth
                     ' Clearing the flag stops the superelevation axis information from being
                     ' sent for a slope that no longer comes from superelevation.
                     OverrideExists = False
@@ -1296,7 +1296,7 @@ Public Class LaneOutsideSuperLayerVaryingWidth
         oShapeLinks(1) = oLink(30)
         oShapeLinks(2) = oLink(40)
         oShapeLinks(3) = oLink(20)
-        oShape(5) = oShapes.Add(oShapeLinks, "")
+        oShape(10) = oShapes.Add(oShapeLinks, "")
 
         ' Axis-of-rotation information is sent only when the slope came from the alignment's
         ' superelevation. A default slope, or a slope from an elevation target (which clears

@@ -244,11 +244,11 @@ Public Class UrbanReplaceCurbGutter2
         Dim dimF As Double
         Dim dimG As Double
 
-        Dim subbaseSlopMethod As Long
+        Dim subbaseSlopeMethod As Long
         Try
-            subbaseSlopMethod = paramsLong.Value("SubbaseSlopeMethod")
+            subbaseSlopeMethod = paramsLong.Value("SubbaseSlopeMethod")
         Catch
-            subbaseSlopMethod = 2
+            subbaseSlopeMethod = 2
         End Try
 
         Try
@@ -388,17 +388,17 @@ Public Class UrbanReplaceCurbGutter2
 
                 ' The superelevation slope is read only in Build mode. In other modes, or when the
                 ' lookup throws, subbaseSlope keeps the entered value.
-                If ((corridorState.Mode = CorridorMode.Build) And Not (subbaseSlopMethod = 2)) Then
+                If ((corridorState.Mode = CorridorMode.Build) And Not (subbaseSlopeMethod = 2)) Then
                     alignment = tm.GetObject(alignmentId, OpenMode.ForRead, False) 'get non-upgrade open object here
                     Try
                         If side = 1 Then
-                            If subbaseSlopMethod = 0 Then
+                            If subbaseSlopeMethod = 0 Then
                                 subbaseSlope = alignment.GetCrossSlopeAtStation(origin.Station, AeccRight, True) 'Flip slope for Left side
                             Else
                                 subbaseSlope = alignment.GetCrossSlopeAtStation(origin.Station, AeccFinished_Right, True)
                             End If
                         Else
-                            If subbaseSlopMethod = 0 Then
+                            If subbaseSlopeMethod = 0 Then
                                 subbaseSlope = alignment.GetCrossSlopeAtStation(origin.Station, AeccLeft, True)
                             Else
                                 subbaseSlope = alignment.GetCrossSlopeAtStation(origin.Station, AeccFinished_Left, True)
@@ -512,15 +512,15 @@ Public Class UrbanReplaceCurbGutter2
 
             End If
 
-            Dim triFlangeOffsetTarget As WidthOffsetTarget = Nothing
+            Dim flangeOffsetTarget As WidthOffsetTarget = Nothing
             Try
-                triFlangeOffsetTarget = paramsOffset.Value("Flange Point")
+                flangeOffsetTarget = paramsOffset.Value("Flange Point")
             Catch
-                triFlangeOffsetTarget = Nothing
+                flangeOffsetTarget = Nothing
             End Try
 
-            If Not triFlangeOffsetTarget Is Nothing Then
-                If Not Utilities.CalcAlignmentOffsetToThisAlignment(alignmentId, corridorState.CurrentStation, triFlangeOffsetTarget, Utilities.GetSide(CInt(side)), targetOffset, xFlangeTarget, yFlangeTarget) Then
+            If Not flangeOffsetTarget Is Nothing Then
+                If Not Utilities.CalcAlignmentOffsetToThisAlignment(alignmentId, corridorState.CurrentStation, flangeOffsetTarget, Utilities.GetSide(CInt(side)), targetOffset, xFlangeTarget, yFlangeTarget) Then
                     Utilities.RecordWarning(corridorState, CorridorError.LogicalNameNotFound, "Flange Point", "UrbanReplaceCurbGutter2")
                     flangeOffset = flangePointOffset - origin.Offset
                 Else
@@ -695,13 +695,13 @@ Public Class UrbanReplaceCurbGutter2
         lPoints(1) = pnts(1)
         lEdges(6) = links.Add(lPoints, CodesSpecific.Codes.Curb.Code)
 
-        Dim SubbaseEdges(6) As Link
+        Dim curbEdges(6) As Link
         ' Links 1 to 6 form the closed loop 1-2-3-4-5-6-1 for the curb shape. shapes.Add receives
         ' them from index 0.
         For i = 0 To 5
-            SubbaseEdges(i) = lEdges(i + 1)
+            curbEdges(i) = lEdges(i + 1)
         Next
-        shapes.Add(SubbaseEdges, CodesSpecific.Codes.Curb.Code)
+        shapes.Add(curbEdges, CodesSpecific.Codes.Curb.Code)
 
         Dim vLinks(5) As Link
 
@@ -740,19 +740,19 @@ Public Class UrbanReplaceCurbGutter2
         Next
         shapes.Add(vArray, CodesSpecific.Codes.SubBase.Code)
 
-        'Flowline edge
-        Dim flowline As Link
+        'Sod strip edge
+        Dim sodStrip As Link
         ' Link 4-10 is the sod strip from the back of curb to the sidewalk point. A failed TryAdd
         ' leaves the link with only the codes already added.
         lPoints(0) = pnts(4)
         lPoints(1) = pnts(10)
-        flowline = links.Add(lPoints, CodesSpecific.Codes.Top.Code)
+        sodStrip = links.Add(lPoints, CodesSpecific.Codes.Top.Code)
         Try
-            flowline.Codes.TryAdd(CodesSpecific.Codes.Datum.Code)
+            sodStrip.Codes.TryAdd(CodesSpecific.Codes.Datum.Code)
         Catch
         End Try
         Try
-            flowline.Codes.TryAdd(CodesSpecific.Codes.Sod.Code)
+            sodStrip.Codes.TryAdd(CodesSpecific.Codes.Sod.Code)
         Catch
         End Try
 
