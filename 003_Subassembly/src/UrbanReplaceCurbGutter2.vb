@@ -768,18 +768,18 @@ Public Class UrbanReplaceCurbGutter2
 
         ' The sod strip slope runs from the sidewalk point to the back of curb. In Layout mode
         ' with defaults it is (-0.16 - 0)/8 = -0.02, which is SodSlopeDefault.
-        Dim nSodStripSlopeParam As ParamDouble = paramsDouble.Add("Sod Strip Slope", sodstripSlope)
-        If Not nSodStripSlopeParam Is Nothing Then
-            nSodStripSlopeParam.DisplayName = "6980"
-            nSodStripSlopeParam.Access = ParamAccessType.Output
-            nSodStripSlopeParam.TypeInfo = TYPEINFO_SLOPEDIRECTION
+        Dim nSlopeParam As ParamDouble = paramsDouble.Add("Sod Strip Slope", sodstripSlope)
+        If Not nSlopeParam Is Nothing Then
+            nSlopeParam.DisplayName = "6980"
+            nSlopeParam.Access = ParamAccessType.Output
+            nSlopeParam.TypeInfo = TYPEINFO_SLOPEDIRECTION
         End If
 
-        nSodStripSlopeParam = paramsDouble.Add("Gutter Slope", gutterSlope)
-        If Not nSodStripSlopeParam Is Nothing Then
-            nSodStripSlopeParam.DisplayName = "6981"
-            nSodStripSlopeParam.Access = ParamAccessType.Output
-            nSodStripSlopeParam.TypeInfo = TYPEINFO_SLOPEDIRECTION
+        nSlopeParam = paramsDouble.Add("Gutter Slope", gutterSlope)
+        If Not nSlopeParam Is Nothing Then
+            nSlopeParam.DisplayName = "6981"
+            nSlopeParam.Access = ParamAccessType.Output
+            nSlopeParam.TypeInfo = TYPEINFO_SLOPEDIRECTION
         End If
 
         Utilities.SetSEAORUnsupportedTag(corridorState)
