@@ -283,18 +283,18 @@ namespace Autodesk.Map.Ribbon
             switch (RenderingMode)
             {
                 case ColorRenderingMode.FillWithText:
-                    this.IconWidthUnderlineGrid.Visibility = System.Windows.Visibility.Collapsed;
+                    this.IconWithUnderlineGrid.Visibility = System.Windows.Visibility.Collapsed;
                     this.IconOnlyGrid.Visibility = System.Windows.Visibility.Collapsed;
                     this.FillWithTextGrid.Visibility = System.Windows.Visibility.Visible;
                     break;
                 case ColorRenderingMode.IconWithUnderline:
-                    this.IconWidthUnderlineGrid.Visibility = System.Windows.Visibility.Visible;
+                    this.IconWithUnderlineGrid.Visibility = System.Windows.Visibility.Visible;
                     this.IconOnlyGrid.Visibility = System.Windows.Visibility.Collapsed;
                     this.FillWithTextGrid.Visibility = System.Windows.Visibility.Collapsed;
                     LoadIcon();
                     break;
                 case ColorRenderingMode.IconOnly:
-                    this.IconWidthUnderlineGrid.Visibility = System.Windows.Visibility.Collapsed;
+                    this.IconWithUnderlineGrid.Visibility = System.Windows.Visibility.Collapsed;
                     this.IconOnlyGrid.Visibility = System.Windows.Visibility.Visible;
                     this.FillWithTextGrid.Visibility = System.Windows.Visibility.Collapsed;
                     LoadIcon();

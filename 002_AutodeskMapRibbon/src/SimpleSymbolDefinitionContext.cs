@@ -33,11 +33,11 @@ namespace Autodesk.Map.Ribbon
             Name = name;
             GeometryType = type;
 
-            MgSymboInstVM = mgVM;
+            MgSymbolInstVM = mgVM;
 
             // if not explicitly set SelectedInstance, the editing panel will hold reference to a COPY of current symbol instance,
             // any change comibg from this editing panel will not be submitted to underlying Editor but only itself.
-            ownerRule.SelectedInstance = MgSymboInstVM;
+            ownerRule.SelectedInstance = MgSymbolInstVM;
 
             // if not explicitly set HoldingRibbonPanel, the editing panel will never show on panel visibility check operation from the panel
             HoldingRibbonPanel = parentPanel;
@@ -131,7 +131,7 @@ namespace Autodesk.Map.Ribbon
         /// <summary>
         /// Easier: gets mapguide symbol instance view model for advanced editing
         /// </summary>
-        public SymbolInstanceViewModel MgSymboInstVM
+        public SymbolInstanceViewModel MgSymbolInstVM
         {
             get;
             private set;
@@ -163,7 +163,7 @@ namespace Autodesk.Map.Ribbon
         }
 
         /// <summary>
-        /// HoldingRibbonPanel, its VecScaleRangeContext and MgSymboInstVM must be non-null. Content
+        /// HoldingRibbonPanel, its VecScaleRangeContext and MgSymbolInstVM must be non-null. Content
         /// is set before the visibility check so the panel is already filled when shown.
         /// </summary>
         private static void UpdateSymbolEditingRelatedInfo(SimpleSymbolDefinitionContext ctx)
@@ -210,8 +210,8 @@ namespace Autodesk.Map.Ribbon
         /// </summary>
         public virtual void RegisterCurrentSymbolInstance()
         {
-            // Overrides can record more; the base needs MgSymboInstVM to be non-null.
-            StyleRibbonInfoAccessor.CurrentSymbolRuleVM = MgSymboInstVM.CompositeRuleViewModel;
+            // Overrides can record more; the base needs MgSymbolInstVM to be non-null.
+            StyleRibbonInfoAccessor.CurrentSymbolRuleVM = MgSymbolInstVM.CompositeRuleViewModel;
         }
 
         public void UpdateSymbolEditingPanelContent()

@@ -34,8 +34,8 @@ namespace Autodesk.Map.Ribbon
     private static extern void PreprareThemeEditorForRibbon();
 
     /// <summary>
-    /// Keep in step with the MaxHeight of 66 in the XAML and the 66.0 band used in
-    /// RadioButton_Checked.
+    /// Keep in step with the MaxHeight of 66 in the XAML. RadioButton_Checked takes it as the
+    /// visible band.
     /// </summary>
     private const double ScrollViewMaxHeight_Collapsed = 66.0;
     private const double ScrollViewMaxHeight_Expanded = 220.0;
@@ -420,9 +420,9 @@ namespace Autodesk.Map.Ribbon
         return;
 
       Point relativeLocation = container.TranslatePoint(new Point(0, 0), this.itemList);
-      // The visible band is taken as 66 pixels. At offset 40, an item at Y 80 lies inside it (40 <
+      // The visible band is taken as ScrollViewMaxHeight_Collapsed (66 pixels). At offset 40, an item at Y 80 lies inside it (40 <
       // 80 < 106) and nothing moves. An item at Y 120 is scrolled to offset 120.
-      if (this.scroller.VerticalOffset < relativeLocation.Y && this.scroller.VerticalOffset + 66.0
+      if (this.scroller.VerticalOffset < relativeLocation.Y && this.scroller.VerticalOffset + ScrollViewMaxHeight_Collapsed
                   > relativeLocation.Y)
         return;
       this.scroller.ScrollToVerticalOffset(relativeLocation.Y);

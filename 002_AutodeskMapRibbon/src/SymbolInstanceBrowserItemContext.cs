@@ -161,7 +161,7 @@ namespace Autodesk.Map.Ribbon
 
             // update visibility by the geometry type
             Visibility newVisi = Visibility.Collapsed;
-            if (ShouldBranchVisibile(this))
+            if (ShouldBranchBeVisible(this))
             {
                 if (this.RuleGeometryType == newType)
                 {
@@ -192,7 +192,7 @@ namespace Autodesk.Map.Ribbon
         /// <summary>
         /// Used to update the header visibility
         /// </summary>
-        private bool ShouldBranchVisibile(SymbolInstanceBrowserItemContext item)
+        private bool ShouldBranchBeVisible(SymbolInstanceBrowserItemContext item)
         {
             // A selectable node counts itself. Otherwise the search goes depth-first and stops at
             // the first selectable descendant.
@@ -203,7 +203,7 @@ namespace Autodesk.Map.Ribbon
 
             foreach (SymbolInstanceBrowserItemContext child in item.Children)
             {
-                if (ShouldBranchVisibile(child))
+                if (ShouldBranchBeVisible(child))
                 {
                     return true;
                 }

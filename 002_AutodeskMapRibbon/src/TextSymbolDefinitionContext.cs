@@ -39,7 +39,7 @@ namespace Autodesk.Map.Ribbon
             // Replaces the base registration. Only the composite rule that owns this symbol
             // instance is stored, as the current label rule, so label edits go to the rule holding
             // the text symbol rather than to a general current symbol instance.
-            StyleRibbonInfoAccessor.CurrentLabelRuleVM = MgSymboInstVM.CompositeRuleViewModel;
+            StyleRibbonInfoAccessor.CurrentLabelRuleVM = MgSymbolInstVM.CompositeRuleViewModel;
         }
     }
 }

@@ -233,11 +233,11 @@ namespace Autodesk.Map.Ribbon
         /// </summary>
         public static Visual GetAncestor(Visual element, Type type)
         {
-            for (FrameworkElement ancentor = element as FrameworkElement; ancentor != null; ancentor = VisualTreeHelper.GetParent(ancentor) as FrameworkElement)
+            for (FrameworkElement ancestor = element as FrameworkElement; ancestor != null; ancestor = VisualTreeHelper.GetParent(ancestor) as FrameworkElement)
             {
-                if (type.IsInstanceOfType(ancentor))
+                if (type.IsInstanceOfType(ancestor))
                 {
-                    return ancentor;
+                    return ancestor;
                 }
             }
             return null;
