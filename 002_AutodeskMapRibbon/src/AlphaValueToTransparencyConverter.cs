@@ -11,9 +11,9 @@ namespace Autodesk.Map.Ribbon
         {
             // Both methods expect the value boxed as exactly byte and double; any other boxed type
             // throws on unboxing.
-            byte intValue = (byte)value;
+            byte alphaValue = (byte)value;
             // Full alpha 255 gives 0 and alpha 0 gives 100. The result is truncated: 128 gives 49.
-            return (int)(100 - ((double)intValue / (double)255) * 100);
+            return (int)(100 - ((double)alphaValue / 255) * 100);
         }
 
         public object ConvertBack(object value, Type targetType, object parameter, CultureInfo culture)
