@@ -420,8 +420,9 @@ namespace Autodesk.Map.Ribbon
         return;
 
       Point relativeLocation = container.TranslatePoint(new Point(0, 0), this.itemList);
-      // The visible band is taken as ScrollViewMaxHeight_Collapsed (66 pixels). At offset 40, an item at Y 80 lies inside it (40 <
-      // 80 < 106) and nothing moves. An item at Y 120 is scrolled to offset 120.
+      // The visible band is taken as ScrollViewMaxHeight_Collapsed (66 pixels). At offset 40,
+      // an item at Y 80 lies inside it (40 < 80 < 106) and nothing moves. An item at Y 120 is
+      // scrolled to offset 120.
       if (this.scroller.VerticalOffset < relativeLocation.Y && this.scroller.VerticalOffset + ScrollViewMaxHeight_Collapsed
                   > relativeLocation.Y)
         return;
